@@ -1,0 +1,39 @@
+Public Class MCresult
+    Public Sub New(ByVal result As String)
+        InitializeComponent()
+
+        ResultBox.Text = result
+        ResultBox.SelectAll()
+    End Sub
+
+    Private Sub OKBtn_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles OKBtn.Click
+        Me.Hide()
+    End Sub
+
+    Private Sub CopyCloseBtn_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CopyCloseBtn.Click
+        ResultBox.Copy()
+        Me.Hide()
+    End Sub
+
+    Private Sub ResultBox_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ResultBox.TextChanged
+        If ResultBox.Text.Contains(vbLf) Then
+            ResultBox.ScrollBars = ScrollBars.Vertical
+        End If
+    End Sub
+
+    Private Sub MCresult_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+        Dim g As Graphics = Me.CreateGraphics()
+        Dim xmag As Double = g.DpiX / 72.0F
+        Dim ymag As Double = g.DpiY / 72.0F
+        g = Nothing
+
+        With Globals.ThisAddIn.Application
+            Dim xtop As Integer = .Top * ymag + .CommandBars("Ribbon").Height
+            Dim xbot As Integer = (.Top + .Height) * ymag
+            Dim xlef As Integer = .Left * xmag
+            Dim xrig As Integer = (.Left + .Width) * xmag
+            Me.Left = xlef + (xrig - xlef - Me.Width) \ 2
+            Me.Top = xtop + (xbot - xtop - Me.Height) \ 2
+        End With
+    End Sub
+End Class
