@@ -12,6 +12,19 @@ Public Class RunMC
     End Sub
 
 
+    Private Sub PickCellBox_GotFocus(ByVal sender As Object, ByVal e As System.EventArgs)
+        ' Focus comes back without a Leave when the form is activated again, so the handler is
+        ' removed first to join it only once.
+        Dim sheet As Excel.Worksheet = Globals.ThisAddIn.Application.ActiveSheet
+        RemoveHandler sheet.SelectionChange, AddressOf OnSelectionChange
+        AddHandler sheet.SelectionChange, AddressOf OnSelectionChange
+    End Sub
+
+    Private Sub PickCellBox_Leave(ByVal sender As Object, ByVal e As System.EventArgs)
+        Dim sheet As Excel.Worksheet = Globals.ThisAddIn.Application.ActiveSheet
+        RemoveHandler sheet.SelectionChange, AddressOf OnSelectionChange
+    End Sub
+
     Private Sub OnSelectionChange(ByVal target As Excel.Range)
         Dim adr As String
         If target.Count > 1 Then

@@ -1,0 +1,78 @@
+''' <summary>
+''' Starts the host once per test run, on a UI thread of its own, with the add-in loaded from its
+''' assembly and a blank workbook: Globals is write-once, so the add-in loads only once.
+''' </summary>
+Public Class HostFixture
+    Friend Window As ExcelHost.HostWindow
+
+    Public Sub New()
+        Dim started As New Threading.ManualResetEventSlim
+        Dim ui As New Threading.Thread(
+            Sub()
+                Window = ExcelHost.Session.Start(GetType(ThisAddIn).Assembly, Nothing)
+                started.Set()
+                Application.Run(Window)
+            End Sub)
+        ui.SetApartmentState(Threading.ApartmentState.STA)
+        ui.IsBackground = True
+        ui.Start()
+        If Not started.Wait(30000) Then Throw New TimeoutException("the host did not start")
+    End Sub
+
+    Friend ReadOnly Property Sheet As Excel.Worksheet
+        Get
+            Return CType(Window.App.ActiveSheet, Excel.Worksheet)
+        End Get
+    End Property
+
+    ''' <summary>Runs f on the UI thread and waits for it.</summary>
+    Friend Function Ui(Of T)(ByVal f As Func(Of T)) As T
+        Return CType(Window.Invoke(f), T)
+    End Function
+
+    Friend Sub Ui(ByVal a As Action)
+        Window.Invoke(a)
+    End Sub
+
+    ''' <summary>Starts a on the UI thread without waiting, for what opens a modal window.</summary>
+    Friend Sub Post(ByVal a As Action)
+        Window.BeginInvoke(a)
+    End Sub
+
+    ''' <summary>Waits for an open form that fits.</summary>
+    Friend Function WaitFor(Of T As Form)(Optional ByVal fits As Func(Of T, Boolean) = Nothing) As T
+        Dim deadline = Date.Now.AddSeconds(60)
+        Do
+            Dim found = Ui(Function() Application.OpenForms.OfType(Of T).FirstOrDefault(Function(f) f.Visible AndAlso (fits Is Nothing OrElse fits(f))))
+            If found IsNot Nothing Then Return found
+            If Date.Now > deadline Then Throw New TimeoutException("no " & GetType(T).Name & " opened")
+            Threading.Thread.Sleep(50)
+        Loop
+    End Function
+
+    ''' <summary>Waits for a message box, answers it with the button of that text and returns
+    ''' its message.</summary>
+    Friend Function Answer(Optional ByVal button As String = "OK") As String
+        Dim box = WaitFor(Of Form)(Function(f) f.GetType().Name = "MessageBoxForm")
+        Return Ui(Function()
+                      Dim text = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
+                      box.Controls.OfType(Of Button).First(Function(b) b.Text = button).PerformClick()
+                      Return text
+                  End Function)
+    End Function
+
+    Friend Function Find(Of T As Control)(ByVal parent As Control, ByVal name As String) As T
+        Return Ui(Function() CType(parent.Controls.Find(name, True).Single(), T))
+    End Function
+
+    ''' <summary>Clicks a ribbon button in the host's window.</summary>
+    Friend Sub Click(ByVal ribbonButton As String)
+        Dim button = Find(Of Button)(Window, ribbonButton)
+        Post(Sub() button.PerformClick())
+    End Sub
+End Class
+
+<CollectionDefinition("Host")>
+Public Class HostCollection
+    Implements ICollectionFixture(Of HostFixture)
+End Class
