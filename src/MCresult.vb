@@ -7,12 +7,13 @@ Public Class MCresult
     End Sub
 
     Private Sub OKBtn_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles OKBtn.Click
-        Me.Hide()
+        ' Closing a modal dialog hides it, and under Mono it also enables the other forms again.
+        Me.Close()
     End Sub
 
     Private Sub CopyCloseBtn_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CopyCloseBtn.Click
         ResultBox.Copy()
-        Me.Hide()
+        Me.Close()
     End Sub
 
     Private Sub ResultBox_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ResultBox.TextChanged

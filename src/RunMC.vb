@@ -133,8 +133,9 @@ Public Class RunMC
     End Sub
 
     Private Sub NumSimBox_Enter(ByVal sender As Object, ByVal e As System.EventArgs) Handles NumSimBox.Enter
-        ' Drop the thousands separators for editing, so "1,000" becomes "1000".
-        If NumSimBox.Text <> "" Then NumSimBox.Text = CInt(NumSimBox.Text).ToString
+        ' Drop the thousands separators for editing, so "1,000" becomes "1000". Under Mono the box
+        ' is entered again after its Validating cancelled, so it may hold text that is no number.
+        If IsNumeric(NumSimBox.Text) Then NumSimBox.Text = CInt(NumSimBox.Text).ToString
         NumSimBox.SelectAll()
     End Sub
 

@@ -29,6 +29,8 @@ Namespace ExcelHost
         ''' WorkbookActivate. Closing the window raises WorkbookDeactivate and shuts the add-in
         ''' down.</summary>
         Friend Shared Function Start(ByVal addInAssembly As Reflection.Assembly, ByVal bookPath As String) As HostWindow
+            ' Excel's own culture here, in which the add-in's "1,000" reads as a thousand.
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
             Dim app As New Excel.Application
             Dim book = app.Open(bookPath)
             Dim addIn = Load(app, addInAssembly)
@@ -91,7 +93,7 @@ Namespace ExcelHost
             For Each ribbonTab In ribbons.SelectMany(Function(r) r.Tabs)
                 ribbonBar.Controls.Add(New Label With {.Text = ribbonTab.Label, .AutoSize = True, .Padding = New Padding(4, 20, 4, 0)})
                 For Each group In ribbonTab.Groups
-                    Dim box As New GroupBox With {.Text = group.Label, .AutoSize = True, .AutoSizeMode = AutoSizeMode.GrowAndShrink, .Visible = group.Visible}
+                    Dim box As New GroupBox With {.Text = group.Label, .Visible = group.Visible}
                     Dim buttons As New FlowLayoutPanel With {.Location = New Point(4, 18), .AutoSize = True, .WrapContents = False}
                     For Each button In group.Items.OfType(Of RibbonButton)()
                         Dim control As New Button With {.Text = button.Label, .Name = button.Name, .AutoSize = True}
@@ -99,6 +101,7 @@ Namespace ExcelHost
                         buttons.Controls.Add(control)
                     Next
                     box.Controls.Add(buttons)
+                    box.Size = buttons.PreferredSize + New Size(8, 24)
                     AddHandler group.VisibleChanged, Sub(sender, e) box.Visible = CType(sender, RibbonControl).Visible
                     ribbonBar.Controls.Add(box)
                 Next

@@ -65,6 +65,48 @@ Public Class HostFixture
         Return Ui(Function() CType(parent.Controls.Find(name, True).Single(), T))
     End Function
 
+    ''' <summary>Opens RunMC with a ribbon button.</summary>
+    Friend Function Open(ByVal ribbonButton As String) As RunMC
+        Dim before = Ui(Function() Application.OpenForms.OfType(Of RunMC).ToList())
+        Click(ribbonButton)
+        Return WaitFor(Of RunMC)(Function(f) Not before.Contains(f))
+    End Function
+
+    Friend Sub Fill(ByVal dialog As RunMC, ByVal input As String, ByVal output As String, ByVal count As String)
+        Ui(Sub()
+               Find(Of TextBox)(dialog, "InputCellBox").Text = input
+               Find(Of TextBox)(dialog, "OutputCellBox").Text = output
+               Find(Of TextBox)(dialog, "NumSimBox").Text = count
+           End Sub)
+    End Sub
+
+    ''' <summary>Presses Run, which may open a modal window.</summary>
+    Friend Sub Run(ByVal dialog As RunMC)
+        Dim button = Find(Of Button)(dialog, "OKBtn")
+        Post(Sub() button.PerformClick())
+    End Sub
+
+    Friend Sub WaitClosed(ByVal dialog As Form)
+        Dim deadline = Date.Now.AddSeconds(60)
+        While Not Ui(Function() dialog.IsDisposed)
+            If Date.Now > deadline Then Throw New TimeoutException(dialog.Name & " stayed open")
+            Threading.Thread.Sleep(50)
+        End While
+    End Sub
+
+    ''' <summary>Sets cells' formulas: address, formula, address, formula...</summary>
+    Friend Sub SetCells(ByVal ParamArray cells() As String)
+        Ui(Sub()
+               For i = 0 To cells.Length - 1 Step 2
+                   Sheet.Range(cells(i)).Formula = cells(i + 1)
+               Next
+           End Sub)
+    End Sub
+
+    Friend Function Value(ByVal address As String) As Object
+        Return Ui(Function() Sheet.Range(address).Value)
+    End Function
+
     ''' <summary>Clicks a ribbon button in the host's window.</summary>
     Friend Sub Click(ByVal ribbonButton As String)
         Dim button = Find(Of Button)(Window, ribbonButton)
