@@ -9,30 +9,18 @@ Public Class ClassicMCTests
     <Fact>
     Public Sub ClassicMCWritesTheMeanIntoTheOutputCell()
         host.SetCells("A1", "3", "B1", "=A1*2", "D1", "=RAND()")
-        Dim dialog = host.Open("ClassicMC")
-        Assert.True(host.Find(Of RadioButton)(dialog, "ClassicMCRadio").Checked)
-        host.Fill(dialog, "B1", "C1", "1,000")
-        host.Run(dialog)
-        host.WaitClosed(dialog)
-        Assert.Equal(6.0, host.Value("C1"))
+        Assert.Equal(6.0, host.Simulate("ClassicMC", "B1", "C1", "1,000"))
 
         ' The mean of 2,000 draws of RAND() lies within 0.05 of 0.5, nearly eight standard errors.
-        dialog = host.Open("ClassicMC")
-        host.Fill(dialog, "D1", "E1", "2000")
-        host.Run(dialog)
-        host.WaitClosed(dialog)
-        Assert.InRange(CDbl(host.Value("E1")), 0.45, 0.55)
+        Assert.InRange(CDbl(host.Simulate("ClassicMC", "D1", "E1", "2000")), 0.45, 0.55)
     End Sub
 
     <Fact>
     Public Sub SettingsAreSavedOnTheSheetAndComeBack()
         host.SetCells("A1", "3", "B1", "=A1*2")
-        Dim dialog = host.Open("ClassicMC")
-        host.Fill(dialog, "B1", "F1", "1,200")
-        host.Run(dialog)
-        host.WaitClosed(dialog)
+        host.Simulate("ClassicMC", "B1", "F1", "1,200")
         Dim shapes = host.Ui(Function() host.Sheet.Shapes.Items.Count)
-        dialog = host.Open("ClassicMC")
+        Dim dialog = host.Open("ClassicMC")
         Assert.Equal(shapes + 1, host.Ui(Function() host.Sheet.Shapes.Items.Count))
         Assert.Equal("B1", host.Find(Of TextBox)(dialog, "InputCellBox").Text)
         Assert.Equal("F1", host.Find(Of TextBox)(dialog, "OutputCellBox").Text)
@@ -45,11 +33,7 @@ Public Class ClassicMCTests
     <Fact>
     Public Sub NonNumericInputPutsTheMessageIntoTheOutputCell()
         host.SetCells("A2", "abc")
-        Dim dialog = host.Open("ClassicMC")
-        host.Fill(dialog, "A2", "B2", "10")
-        host.Run(dialog)
-        host.WaitClosed(dialog)
-        Assert.Equal("An error occurred during Monte-Carlo evaluation:" & vbCrLf & "Input cell returned non-numeric value", host.Value("B2"))
+        Assert.Equal("An error occurred during Monte-Carlo evaluation:" & vbCrLf & "Input cell returned non-numeric value", host.Simulate("ClassicMC", "A2", "B2", "10"))
     End Sub
 
     <Fact>

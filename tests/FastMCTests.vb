@@ -6,34 +6,25 @@ Public Class FastMCTests
         Me.host = host
     End Sub
 
-    Private Function RunFastMC(ByVal input As String, ByVal output As String, ByVal count As String) As Object
-        Dim dialog = host.Open("FastMC")
-        Assert.True(host.Find(Of RadioButton)(dialog, "FastMCRadio").Checked)
-        host.Fill(dialog, input, output, count)
-        host.Run(dialog)
-        host.WaitClosed(dialog)
-        Return host.Value(output)
-    End Function
-
     <Fact>
     Public Sub FastMCWritesTheMeanOfTheCompiledChain()
         ' SUM over a range comes from ExcelToVBA, NORMINV from WorksheetFunctions: 2 + 3 + 6 + 1.
         host.SetCells("G1", "2", "G2", "3", "G3", "=G1*G2", "G4", "=SUM(G1:G3)+NORMINV(0.5,1,2)")
-        Assert.Equal(12.0, RunFastMC("G4", "H4", "1,000"))
+        Assert.Equal(12.0, host.Simulate("FastMC", "G4", "H4", "1,000"))
 
         ' U + 2 * NORMSINV(U) + 10 has the mean 10.5 and a standard deviation near 2.1, so the mean
         ' of 10,000 runs lies within 0.2 of it, about ten standard errors.
         host.SetCells("K1", "=RAND()", "K2", "=NORMSINV(K1)*2+10", "K3", "=SUM(K1:K2)")
-        Assert.InRange(CDbl(RunFastMC("K3", "L3", "10,000")), 10.3, 10.7)
+        Assert.InRange(CDbl(host.Simulate("FastMC", "K3", "L3", "10,000")), 10.3, 10.7)
     End Sub
 
     <Fact>
     Public Sub CheckedMistakesPutTheirMessagesIntoTheOutputCell()
         Const prefix = "An error occurred during Monte-Carlo evaluation:" & vbCrLf
         host.SetCells("N1", "4", "N2", "=LOG10(N1)", "N4", "=N3+1")
-        Assert.Equal(prefix & "Simulation cell has no formula", RunFastMC("N1", "O1", "10"))
-        Assert.StartsWith(prefix & "Error: compilation failed" & vbCrLf & "(", CStr(RunFastMC("N2", "O2", "10")))
+        Assert.Equal(prefix & "Simulation cell has no formula", host.Simulate("FastMC", "N1", "O1", "10"))
+        Assert.StartsWith(prefix & "Error: compilation failed" & vbCrLf & "(", CStr(host.Simulate("FastMC", "N2", "O2", "10")))
         host.Ui(Sub() host.Sheet.Sheet.Range("N3").FormulaArrayA1 = "N1*2")
-        Assert.Equal(prefix & "Array formulas are not supported.", RunFastMC("N4", "O4", "10"))
+        Assert.Equal(prefix & "Array formulas are not supported.", host.Simulate("FastMC", "N4", "O4", "10"))
     End Sub
 End Class

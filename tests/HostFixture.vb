@@ -80,6 +80,17 @@ Public Class HostFixture
            End Sub)
     End Sub
 
+    ''' <summary>Runs a simulation from the ribbon button of its method, with an output cell, and
+    ''' gives what the output cell then holds.</summary>
+    Friend Function Simulate(ByVal method As String, ByVal input As String, ByVal output As String, ByVal count As String) As Object
+        Dim dialog = Open(method)
+        Assert.True(Find(Of RadioButton)(dialog, method & "Radio").Checked)
+        Fill(dialog, input, output, count)
+        Run(dialog)
+        WaitClosed(dialog)
+        Return Value(output)
+    End Function
+
     ''' <summary>Presses Run, which may open a modal window.</summary>
     Friend Sub Run(ByVal dialog As RunMC)
         Dim button = Find(Of Button)(dialog, "OKBtn")
