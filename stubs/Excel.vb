@@ -123,12 +123,9 @@ Namespace Microsoft.Office.Interop.Excel
     End Class
 
     Public Class Workbook
-        Friend ReadOnly Worksheets As List(Of Worksheet)
-
         Friend Sub New(ByVal app As Application, ByVal book As XLWorkbook)
             Me.Application = app
-            Worksheets = book.Worksheets.Select(Function(s) New Worksheet(Me, s)).ToList()
-            ActiveSheet = If(Worksheets.FirstOrDefault(Function(s) s.Sheet.TabActive), Worksheets(0))
+            ActiveSheet = New Worksheet(Me, If(book.Worksheets.FirstOrDefault(Function(s) s.TabActive), book.Worksheet(1)))
         End Sub
 
         Public ReadOnly Property Application As Application
