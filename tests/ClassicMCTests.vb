@@ -25,8 +25,7 @@ Public Class ClassicMCTests
         Assert.Equal("B1", host.Find(Of TextBox)(dialog, "InputCellBox").Text)
         Assert.Equal("F1", host.Find(Of TextBox)(dialog, "OutputCellBox").Text)
         Assert.Equal("1,200", host.Find(Of TextBox)(dialog, "NumSimBox").Text)
-        host.Ui(Sub() host.Find(Of Button)(dialog, "CancelBtn").PerformClick())
-        host.WaitClosed(dialog)
+        host.Cancel(dialog)
         Assert.Equal(shapes, host.Ui(Function() host.Sheet.Shapes.Items.Count))
     End Sub
 
@@ -80,8 +79,7 @@ Public Class ClassicMCTests
         Assert.True(host.Ui(Function() dialog.Visible))
         Assert.Equal("200000", count.Text)
 
-        host.Ui(Sub() host.Find(Of Button)(dialog, "CancelBtn").PerformClick())
-        host.WaitClosed(dialog)
+        host.Cancel(dialog)
         Assert.Null(host.Value("B4"))
     End Sub
 
@@ -102,7 +100,6 @@ Public Class ClassicMCTests
         host.Ui(Sub() grid.CurrentCell = grid(1, 6))
         Assert.Equal("B7", output.Text)
         Assert.Equal("", input.Text)
-        host.Ui(Sub() host.Find(Of Button)(dialog, "CancelBtn").PerformClick())
-        host.WaitClosed(dialog)
+        host.Cancel(dialog)
     End Sub
 End Class

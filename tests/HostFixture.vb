@@ -97,6 +97,12 @@ Public Class HostFixture
         Post(Sub() button.PerformClick())
     End Sub
 
+    ''' <summary>Presses Cancel and waits until the dialog is gone.</summary>
+    Friend Sub Cancel(ByVal dialog As RunMC)
+        Ui(Sub() Find(Of Button)(dialog, "CancelBtn").PerformClick())
+        WaitClosed(dialog)
+    End Sub
+
     Friend Sub WaitClosed(ByVal dialog As Form)
         Dim deadline = Date.Now.AddSeconds(60)
         While Not Ui(Function() dialog.IsDisposed)
