@@ -8,9 +8,10 @@ Public Class FastMCTests
 
     <Fact>
     Public Sub FastMCWritesTheMeanOfTheCompiledChain()
-        ' SUM over a range comes from ExcelToVBA, NORMINV from WorksheetFunctions: 2 + 3 + 6 + 1.
-        host.SetCells("G1", "2", "G2", "3", "G3", "=G1*G2", "G4", "=SUM(G1:G3)+NORMINV(0.5,1,2)")
-        Assert.Equal(12.0, host.Simulate("FastMC", "G4", "H4", "1,000"))
+        ' SUM over a range and IF come from ExcelToVBA, NORMINV from WorksheetFunctions: 2 + 3 + 6 + 1 + 2.
+        host.SetCells("G1", "2", "G2", "3", "G3", "=G1*G2", "G5", "=IF(AND(G1>0,OR(G2<0,G3>0)),CHOOSE(2,1,G1,3),0)",
+                      "G4", "=SUM(G1:G3)+NORMINV(0.5,1,2)+G5")
+        Assert.Equal(14.0, host.Simulate("FastMC", "G4", "H4", "1,000"))
 
         ' U + 2 * NORMSINV(U) + 10 has the mean 10.5 and a standard deviation near 2.1, so the mean
         ' of 10,000 runs lies within 0.2 of it, about ten standard errors.
