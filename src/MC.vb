@@ -69,7 +69,7 @@ Public Class MC
             If m.Groups(4).Value = "" Then
                 address = m.Value
 
-                If clusterGraph.edges("result") Is Nothing OrElse Not clusterGraph.edges("result").Contains(address) Then
+                If clusterGraph.edges.GetValues("result") Is Nothing OrElse Not clusterGraph.edges.GetValues("result").Contains(address) Then
                     clusterGraph.edges.Add("result", address)
                 End If
             Else
@@ -81,7 +81,7 @@ Public Class MC
                 For r As Integer = cl1 To cl2
                     For c As Integer = cc1 To cc2
                         address = "R" & r.ToString & "C" & c.ToString
-                        If clusterGraph.edges("result") Is Nothing OrElse Not clusterGraph.edges("result").Contains(address) Then
+                        If clusterGraph.edges.GetValues("result") Is Nothing OrElse Not clusterGraph.edges.GetValues("result").Contains(address) Then
                             clusterGraph.edges.Add("result", address)
                         End If
                     Next
@@ -127,7 +127,7 @@ Public Class MC
                     If m.Groups(4).Value = "" Then
                         address = m.Value
 
-                        If clusterGraph.edges(inputCell) Is Nothing OrElse Not clusterGraph.edges(inputCell).Contains(address) Then
+                        If clusterGraph.edges.GetValues(inputCell) Is Nothing OrElse Not clusterGraph.edges.GetValues(inputCell).Contains(address) Then
                             clusterGraph.edges.Add(inputCell, address)
                         End If
                     Else
@@ -139,7 +139,7 @@ Public Class MC
                         For r As Integer = cl1 To cl2
                             For c As Integer = cc1 To cc2
                                 address = "R" & r.ToString & "C" & c.ToString
-                                If clusterGraph.edges(inputCell) Is Nothing OrElse Not clusterGraph.edges(inputCell).Contains(address) Then
+                                If clusterGraph.edges.GetValues(inputCell) Is Nothing OrElse Not clusterGraph.edges.GetValues(inputCell).Contains(address) Then
                                     clusterGraph.edges.Add(inputCell, address)
                                 End If
                             Next
@@ -171,7 +171,10 @@ Public Class MC
         For i As Integer = 0 To clusterGraph.nodes.Count - 1 Step 1
             outputCell = clusterGraph.nodes(nodelist(i))
 
-            If outputCell(0) = "="c Then
+            If outputCell = "" Then
+                'an empty cell reads as 0
+                outputCell = " = 0"
+            ElseIf outputCell(0) = "="c Then
                 'this is computationally expensive due to complex regex matching
                 path = PrivateUtilities.FullSplit(pat, outputCell)
 
@@ -243,7 +246,7 @@ Public Class MC
 
         Dim result As Object = 0.0
         Dim lcount = 0
-        Dim lsense = False
+        Dim lsense As Integer = 0
 
         'compute the number of threads and iterations per thread
         Dim numThreads As Integer = System.Environment.ProcessorCount
@@ -273,18 +276,17 @@ Public Class MC
 
                     'try to lock access for writing  
                     Dim sw As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
-                    Do While lsense
+                    Do While System.Threading.Interlocked.CompareExchange(lsense, 1, 0) <> 0
                         If sw.ElapsedMilliseconds > 1000 Then
                             Throw New Exception("Thread result update timed out")
                         End If
                     Loop
 
-                    lsense = True
                     lcount += iterationsPerThread
 
                     'use online algorithm to compute average
                     result = (1 - iterationsPerThread / lcount) * result + tmp * (iterationsPerThread / lcount)
-                    lsense = False
+                    System.Threading.Interlocked.Exchange(lsense, 0)
                 Catch ex As Exception
                     If Not (TypeOf result Is Exception) Then
                         result = ex

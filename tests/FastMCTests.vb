@@ -17,6 +17,14 @@ Public Class FastMCTests
         ' of 10,000 runs lies within 0.2 of it, about ten standard errors.
         host.SetCells("K1", "=RAND()", "K2", "=NORMSINV(K1)*2+10", "K3", "=SUM(K1:K2)")
         Assert.InRange(CDbl(host.Simulate("FastMC", "K3", "L3", "10,000")), 10.3, 10.7)
+
+        ' R20C1 (A20) is a prefix of R20C10 (J20), yet both stay inputs, of the result and of D20, and
+        ' A20 is worked out before them: 1 + 7. An empty cell reads as 0.
+        host.SetCells("J20", "1", "C20", "5", "B20", "=C20+1", "A20", "=B20+1", "L20", "=J20+A20", "D20", "=J20+A20", "M20", "=D20")
+        Assert.Equal(8.0, host.Simulate("FastMC", "L20", "L21", "1,000"))
+        Assert.Equal(8.0, host.Simulate("FastMC", "M20", "M21", "1,000"))
+        host.SetCells("E20", "=F20+2")
+        Assert.Equal(2.0, host.Simulate("FastMC", "E20", "E21", "10"))
     End Sub
 
     <Fact>
