@@ -22,6 +22,7 @@ Public Class AddInRibbon
         Dim frm As AboutBox = New AboutBox
         frm.ShowDialog()
         frm.Close()
+        frm.Dispose()
 
     End Sub
 End Class

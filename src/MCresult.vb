@@ -26,6 +26,7 @@ Public Class MCresult
         Dim g As Graphics = Me.CreateGraphics()
         Dim xmag As Double = g.DpiX / 72.0F
         Dim ymag As Double = g.DpiY / 72.0F
+        g.Dispose()
         g = Nothing
 
         With Globals.ThisAddIn.Application

@@ -53,7 +53,7 @@ Module PrivateUtilities
 		Dim unique1DRange As New List(Of Object)
 
 		For Each address As String In convertedAddresses
-			unique1DRange.Add(rg.application.range(address))
+			unique1DRange.Add(rg.worksheet.range(address))
 		Next
 
 		' The Object returned is a List(Of Object) holding one single-cell Range per address.

@@ -58,6 +58,7 @@ Public Class RunMC
         ' 96 DPI, 300 points become 400 pixels.
         xfac = gr.DpiX / 72
         yfac = gr.DpiY / 72
+        gr.Dispose()
         gr = Nothing
         With Globals.ThisAddIn.Application
             top = CInt(.Top * yfac + .CommandBars("Ribbon").Height)
@@ -134,8 +135,9 @@ Public Class RunMC
 
     Private Sub NumSimBox_Enter(ByVal sender As Object, ByVal e As System.EventArgs) Handles NumSimBox.Enter
         ' Drop the thousands separators for editing, so "1,000" becomes "1000". Under Mono the box
-        ' is entered again after its Validating cancelled, so it may hold text that is no number.
-        If IsNumeric(NumSimBox.Text) Then NumSimBox.Text = CInt(NumSimBox.Text).ToString
+        ' is entered again after its Validating cancelled, so it may hold text that is no number or
+        ' one too large for an Integer.
+        If IsNumeric(NumSimBox.Text) AndAlso Math.Abs(CDbl(NumSimBox.Text)) <= Integer.MaxValue Then NumSimBox.Text = CInt(NumSimBox.Text).ToString
         NumSimBox.SelectAll()
     End Sub
 
@@ -144,7 +146,7 @@ Public Class RunMC
             Return
         End If
         ' An empty box passes here; the Run button rejects it.
-        If (Not IsNumeric(NumSimBox.Text) OrElse CInt(NumSimBox.Text) <= 0) Then
+        If (Not IsNumeric(NumSimBox.Text) OrElse Math.Abs(CDbl(NumSimBox.Text)) > Integer.MaxValue OrElse CInt(NumSimBox.Text) <= 0) Then
             MsgBox("Positive number required")
             NumSimBox.SelectAll()
             e.Cancel = True
@@ -211,6 +213,7 @@ Public Class RunMC
             Dim res As New MCresult(ResultS.ToString)
             res.ShowDialog()
             res.Close()
+            res.Dispose()
         Else
             Dim r As Excel.Range = CType(Globals.ThisAddIn.Application.ActiveSheet, Excel.Worksheet).Range(CellOut)
             ' Whatever the output cell held is replaced.

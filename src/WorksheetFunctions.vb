@@ -39,7 +39,7 @@ Public Class WorksheetFunctions
         ' The cutoffs 0.02425 and 0.97575 are symmetric about 0.5. The upper region reuses the
         ' lower formula with q taken from 1 - p and the sign flipped, so NormSInv(1 - p) =
         ' -NormSInv(p).
-        If p < 0 Or p > 1 Then Throw New ArgumentOutOfRangeException()
+        If p <= 0 Or p >= 1 Then Throw New ArgumentOutOfRangeException()
 
         Dim q, r As Double
         If p < 0.02425 Then
