@@ -34,38 +34,38 @@ Public Class MC
             Throw New MCException("Simulation cell has no formula")
         End If
 
-        'Relative addresses of all cells that have to be evaluated during each run
-        Dim cels As String = ""
+        'Code that declares the cells evaluated during each run and the ranges they read
+        Dim declarations As String = ""
 
         'Points to the evaluator class put together from the 'EvaluatorSkin' prototype and
         'simCell's formula
         Dim evaluatorClass As System.Type
 
         'These hold the parts of the split formula
-        Dim path() As String
+        Dim parts() As String
 
         'Expression actually evaluated by the generated class
-        Dim entry As String
+        Dim body As String
 
-        'input and output of the formula
-        Dim inputCell As String, outputCell As String
+        'address of the current precedent, and the formula being worked on
+        Dim precedentAddress As String, formula As String
 
         'this holds the current address
         Dim address As String
 
-        'stores the (converted) formula and the compiled formula in string form
-        Dim convertedFormula As String
+        'source code of the evaluator, to be compiled
+        Dim evaluatorSource As String
 
         'R1C1 address pattern
         Dim pat As New System.Text.RegularExpressions.Regex("R(\d+)C(\d+)(?:(?:_|:)R(\d+)C(\d+))?")
 
-        outputCell = xlApp.ConvertFormula(simCell.Formula, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceStyle.xlR1C1, 1)
+        formula = xlApp.ConvertFormula(simCell.Formula, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceStyle.xlR1C1, 1)
 
         'create the clustered graph
-        Dim clusterGraph = New ClusteredGraph("result", outputCell)
+        Dim clusterGraph = New ClusteredGraph("result", formula)
 
         'add input cells and range to the clusterGraph
-        For Each m As System.Text.RegularExpressions.Match In pat.Matches(outputCell)
+        For Each m As System.Text.RegularExpressions.Match In pat.Matches(formula)
             If m.Groups(4).Value = "" Then
                 address = m.Value
 
@@ -73,13 +73,13 @@ Public Class MC
                     clusterGraph.edges.Add("result", address)
                 End If
             Else
-                Dim cl1 As Integer = CInt(m.Groups(1).Value)
-                Dim cc1 As Integer = CInt(m.Groups(2).Value)
-                Dim cl2 As Integer = CInt(m.Groups(3).Value)
-                Dim cc2 As Integer = CInt(m.Groups(4).Value)
+                Dim firstRow As Integer = CInt(m.Groups(1).Value)
+                Dim firstColumn As Integer = CInt(m.Groups(2).Value)
+                Dim lastRow As Integer = CInt(m.Groups(3).Value)
+                Dim lastColumn As Integer = CInt(m.Groups(4).Value)
 
-                For r As Integer = cl1 To cl2
-                    For c As Integer = cc1 To cc2
+                For r As Integer = firstRow To lastRow
+                    For c As Integer = firstColumn To lastColumn
                         address = "R" & r.ToString & "C" & c.ToString
                         If clusterGraph.edges.GetValues("result") Is Nothing OrElse Not clusterGraph.edges.GetValues("result").Contains(address) Then
                             clusterGraph.edges.Add("result", address)
@@ -91,7 +91,7 @@ Public Class MC
                     clusterGraph.AddCluster(m.Value)
                 End If
 
-                cels &= "cells.AddRange(" & Chr(34) & m.Value & Chr(34) & ")" & Chr(13)
+                declarations &= "cells.AddRange(" & Chr(34) & m.Value & Chr(34) & ")" & Chr(13)
             End If
         Next
 
@@ -106,41 +106,41 @@ Public Class MC
         'Loop through all precedent cells
         If Not IsNothing(precs) Then
             For Each cel In precs
-                'path of current input cell
-                inputCell = xlApp.ConvertFormula(cel.address.ToString, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceStyle.xlR1C1)
+                'address of the current precedent
+                precedentAddress = xlApp.ConvertFormula(cel.address.ToString, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceStyle.xlR1C1)
 
-                If clusterGraph.nodes.ContainsKey(inputCell) Then Continue For
+                If clusterGraph.nodes.ContainsKey(precedentAddress) Then Continue For
 
                 If cel.hasarray Then
                     Throw New MCException("Array formulas are not supported.")
                 End If
 
                 'get the formula
-                outputCell = xlApp.ConvertFormula(cel.formula.ToString, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceStyle.xlR1C1, 1)
+                formula = xlApp.ConvertFormula(cel.formula.ToString, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceStyle.xlR1C1, 1)
 
                 'add node to the graph
-                clusterGraph.nodes.Add(inputCell, outputCell)
+                clusterGraph.nodes.Add(precedentAddress, formula)
 
                 If Not cel.hasformula Then Continue For
 
-                For Each m As System.Text.RegularExpressions.Match In pat.Matches(outputCell)
+                For Each m As System.Text.RegularExpressions.Match In pat.Matches(formula)
                     If m.Groups(4).Value = "" Then
                         address = m.Value
 
-                        If clusterGraph.edges.GetValues(inputCell) Is Nothing OrElse Not clusterGraph.edges.GetValues(inputCell).Contains(address) Then
-                            clusterGraph.edges.Add(inputCell, address)
+                        If clusterGraph.edges.GetValues(precedentAddress) Is Nothing OrElse Not clusterGraph.edges.GetValues(precedentAddress).Contains(address) Then
+                            clusterGraph.edges.Add(precedentAddress, address)
                         End If
                     Else
-                        Dim cl1 As Integer = CInt(m.Groups(1).Value)
-                        Dim cc1 As Integer = CInt(m.Groups(2).Value)
-                        Dim cl2 As Integer = CInt(m.Groups(3).Value)
-                        Dim cc2 As Integer = CInt(m.Groups(4).Value)
+                        Dim firstRow As Integer = CInt(m.Groups(1).Value)
+                        Dim firstColumn As Integer = CInt(m.Groups(2).Value)
+                        Dim lastRow As Integer = CInt(m.Groups(3).Value)
+                        Dim lastColumn As Integer = CInt(m.Groups(4).Value)
 
-                        For r As Integer = cl1 To cl2
-                            For c As Integer = cc1 To cc2
+                        For r As Integer = firstRow To lastRow
+                            For c As Integer = firstColumn To lastColumn
                                 address = "R" & r.ToString & "C" & c.ToString
-                                If clusterGraph.edges.GetValues(inputCell) Is Nothing OrElse Not clusterGraph.edges.GetValues(inputCell).Contains(address) Then
-                                    clusterGraph.edges.Add(inputCell, address)
+                                If clusterGraph.edges.GetValues(precedentAddress) Is Nothing OrElse Not clusterGraph.edges.GetValues(precedentAddress).Contains(address) Then
+                                    clusterGraph.edges.Add(precedentAddress, address)
                                 End If
                             Next
                         Next
@@ -148,7 +148,7 @@ Public Class MC
                         If Not clusterGraph.clusters.ContainsKey(m.Value) Then
                             clusterGraph.AddCluster(m.Value)
                         End If
-                        cels &= "cells.AddRange(" & Chr(34) & m.Value & Chr(34) & ")" & Chr(13)
+                        declarations &= "cells.AddRange(" & Chr(34) & m.Value & Chr(34) & ")" & Chr(13)
                     End If
                 Next
             Next
@@ -163,66 +163,66 @@ Public Class MC
         Next
         Array.Sort(rank, nodelist)
 
-        cels = "cells.Define(" & Chr(34) & Join(nodelist, ",") & Chr(34) & ".Split(" & Chr(34) & "," & Chr(34) & "c))" & Chr(13) & cels
+        declarations = "cells.Define(" & Chr(34) & Join(nodelist, ",") & Chr(34) & ".Split(" & Chr(34) & "," & Chr(34) & "c))" & Chr(13) & declarations
 
-        entry = ""
+        body = ""
 
         'replace all cell addresses with ranges and fix syntax
         For i As Integer = 0 To clusterGraph.nodes.Count - 1 Step 1
-            outputCell = clusterGraph.nodes(nodelist(i))
+            formula = clusterGraph.nodes(nodelist(i))
 
-            If outputCell = "" Then
+            If formula = "" Then
                 'an empty cell reads as 0
-                outputCell = " = 0"
-            ElseIf outputCell(0) = "="c Then
+                formula = " = 0"
+            ElseIf formula(0) = "="c Then
                 'this is computationally expensive due to complex regex matching
-                path = PrivateUtilities.FullSplit(pat, outputCell)
+                parts = PrivateUtilities.FullSplit(pat, formula)
 
-                For j As Integer = 1 To UBound(path) Step 2
-                    If (CStr(path(j)) Like "R*C*:R*C*") Then
-                        path(j) = "cells.range(" & Chr(34) & path(j) & Chr(34) & ")"
+                For j As Integer = 1 To UBound(parts) Step 2
+                    If (CStr(parts(j)) Like "R*C*:R*C*") Then
+                        parts(j) = "cells.range(" & Chr(34) & parts(j) & Chr(34) & ")"
                     Else
-                        path(j) = "cells.cells(" & Array.IndexOf(nodelist, path(j)) & ")"
+                        parts(j) = "cells.cells(" & Array.IndexOf(nodelist, parts(j)) & ")"
                     End If
                 Next
 
-                outputCell = Join(path, "")
+                formula = Join(parts, "")
             Else
-                outputCell = " = " & outputCell
+                formula = " = " & formula
             End If
 
-            entry &= "cells.cells(" & i & ") " & outputCell & Chr(13)
+            body &= "cells.cells(" & i & ") " & formula & Chr(13)
         Next
 
         'Translate some formulas (functions) Excel to VBA, translations are in a comma-delimited text resource
-        Using xlFuncTrans As New FileIO.TextFieldParser(New IO.StringReader(My.Resources.ExcelToVBA))
-            xlFuncTrans.TextFieldType = FileIO.FieldType.Delimited
-            xlFuncTrans.Delimiters = New String() {","}
-            xlFuncTrans.HasFieldsEnclosedInQuotes = True
-            While Not xlFuncTrans.EndOfData
-                Dim xlTrans() As String = xlFuncTrans.ReadFields
-                entry = Regex.Replace(entry, "(?<!\w)" & xlTrans(0), xlTrans(1))
+        Using translations As New FileIO.TextFieldParser(New IO.StringReader(My.Resources.ExcelToVBA))
+            translations.TextFieldType = FileIO.FieldType.Delimited
+            translations.Delimiters = New String() {","}
+            translations.HasFieldsEnclosedInQuotes = True
+            While Not translations.EndOfData
+                Dim translation() As String = translations.ReadFields
+                body = Regex.Replace(body, "(?<!\w)" & translation(0), translation(1))
             End While
         End Using
 
         'Just translates some worksheetfunctions. Every other call to a worksheetfunction
         'will generate an compiler error, prompting to insert it here as well (or in the
         'ExceltoVBA.txt translations file)
-        Dim xlstr() As String = Split(My.Resources.WorksheetFunctions, vbCrLf)
-        For z As Integer = 0 To xlstr.Length - 1
-            entry = Regex.Replace(entry, "(?<!\w)" & xlstr(z) & "(?!\w)", "xlApp.worksheetfunction." & xlstr(z))
+        Dim functionNames() As String = Split(My.Resources.WorksheetFunctions, vbCrLf)
+        For i As Integer = 0 To functionNames.Length - 1
+            body = Regex.Replace(body, "(?<!\w)" & functionNames(i) & "(?!\w)", "xlApp.worksheetfunction." & functionNames(i))
         Next
 
         'takes the evaluator's prototype and inserts the generated functions
-        convertedFormula = My.Resources.EvaluatorSkin
+        evaluatorSource = My.Resources.EvaluatorSkin
 
-        convertedFormula = convertedFormula.Replace("{FUNCNAME}", "MonteCarlo") _
+        evaluatorSource = evaluatorSource.Replace("{FUNCNAME}", "MonteCarlo") _
             .Replace("{FUNCPARAMS}", "") _
-            .Replace("{FUNCBODY}", entry) _
-            .Replace("{FUNCDECL}", cels)
+            .Replace("{FUNCBODY}", body) _
+            .Replace("{FUNCDECL}", declarations)
 
         ' Try to compile
-        Dim compilerString As CodeDomProvider = CodeDomProvider.CreateProvider("VB")
+        Dim compiler As CodeDomProvider = CodeDomProvider.CreateProvider("VB")
 
         Dim cp As New CompilerParameters()
 
@@ -235,7 +235,7 @@ Public Class MC
             .IncludeDebugInformation = True
         End With
 
-        Dim results As CompilerResults = compilerString.CompileAssemblyFromSource(cp, convertedFormula)
+        Dim results As CompilerResults = compiler.CompileAssemblyFromSource(cp, evaluatorSource)
         'Handle errors
         If results.Errors.Count > 0 Then
             Throw New MCException("Error: compilation failed" & ControlChars.NewLine & "(" & results.Errors(0).ErrorText & ")")
@@ -245,8 +245,8 @@ Public Class MC
         Dim mcMethod As System.Reflection.MethodInfo = CType(evaluatorClass.GetMethod("MonteCarlo"), System.Reflection.MethodInfo)
 
         Dim result As Object = 0.0
-        Dim lcount = 0
-        Dim lsense As Integer = 0
+        Dim iterationsDone = 0
+        Dim resultLock As Integer = 0
 
         'compute the number of threads and iterations per thread
         Dim numThreads As Integer = System.Environment.ProcessorCount
@@ -264,29 +264,29 @@ Public Class MC
 
         'Compute in parallel
         System.Threading.Tasks.Parallel.For(0, numThreads,
-            Sub(cnt As Integer, loopstate As System.Threading.Tasks.ParallelLoopState)
+            Sub(threadIndex As Integer, loopstate As System.Threading.Tasks.ParallelLoopState)
                 Try
                     'Simulate
-                    Dim tmp = mcMethod.Invoke( _
-                        Nothing, 0, Nothing, New Object() {xlApp, iterationsPerThread, seeds(cnt), (cnt = 0)}, _
+                    Dim threadMean = mcMethod.Invoke( _
+                        Nothing, 0, Nothing, New Object() {xlApp, iterationsPerThread, seeds(threadIndex), (threadIndex = 0)}, _
                         Nothing)
-                    If TypeOf (tmp) Is Exception Then
-                        Throw CType(tmp, Exception)
+                    If TypeOf (threadMean) Is Exception Then
+                        Throw CType(threadMean, Exception)
                     End If
 
                     'try to lock access for writing  
                     Dim sw As System.Diagnostics.Stopwatch = System.Diagnostics.Stopwatch.StartNew()
-                    Do While System.Threading.Interlocked.CompareExchange(lsense, 1, 0) <> 0
+                    Do While System.Threading.Interlocked.CompareExchange(resultLock, 1, 0) <> 0
                         If sw.ElapsedMilliseconds > 1000 Then
                             Throw New Exception("Thread result update timed out")
                         End If
                     Loop
 
-                    lcount += iterationsPerThread
+                    iterationsDone += iterationsPerThread
 
                     'use online algorithm to compute average
-                    result = (1 - iterationsPerThread / lcount) * result + tmp * (iterationsPerThread / lcount)
-                    System.Threading.Interlocked.Exchange(lsense, 0)
+                    result = (1 - iterationsPerThread / iterationsDone) * result + threadMean * (iterationsPerThread / iterationsDone)
+                    System.Threading.Interlocked.Exchange(resultLock, 0)
                 Catch ex As Exception
                     If Not (TypeOf result Is Exception) Then
                         result = ex
