@@ -59,7 +59,7 @@ Public Class MC
         'R1C1 address pattern
         Dim pat As New System.Text.RegularExpressions.Regex("R(\d+)C(\d+)(?:(?:_|:)R(\d+)C(\d+))?")
 
-        formula = xlApp.ConvertFormula(simCell.Formula, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceStyle.xlR1C1, 1)
+        formula = xlApp.ConvertFormula(simCell.Formula, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceStyle.xlR1C1, Excel.XlReferenceType.xlAbsolute)
 
         'create the clustered graph
         Dim clusterGraph = New ClusteredGraph("result", formula)
@@ -91,7 +91,7 @@ Public Class MC
                     clusterGraph.AddCluster(m.Value)
                 End If
 
-                declarations &= "cells.AddRange(" & Chr(34) & m.Value & Chr(34) & ")" & Chr(13)
+                declarations &= "cells.AddRange(" & ControlChars.Quote & m.Value & ControlChars.Quote & ")" & ControlChars.Cr
             End If
         Next
 
@@ -116,7 +116,7 @@ Public Class MC
                 End If
 
                 'get the formula
-                formula = xlApp.ConvertFormula(cel.formula.ToString, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceStyle.xlR1C1, 1)
+                formula = xlApp.ConvertFormula(cel.formula.ToString, Excel.XlReferenceStyle.xlA1, Excel.XlReferenceStyle.xlR1C1, Excel.XlReferenceType.xlAbsolute)
 
                 'add node to the graph
                 clusterGraph.nodes.Add(precedentAddress, formula)
@@ -148,7 +148,7 @@ Public Class MC
                         If Not clusterGraph.clusters.ContainsKey(m.Value) Then
                             clusterGraph.AddCluster(m.Value)
                         End If
-                        declarations &= "cells.AddRange(" & Chr(34) & m.Value & Chr(34) & ")" & Chr(13)
+                        declarations &= "cells.AddRange(" & ControlChars.Quote & m.Value & ControlChars.Quote & ")" & ControlChars.Cr
                     End If
                 Next
             Next
@@ -163,7 +163,7 @@ Public Class MC
         Next
         Array.Sort(rank, nodelist)
 
-        declarations = "cells.Define(" & Chr(34) & Join(nodelist, ",") & Chr(34) & ".Split(" & Chr(34) & "," & Chr(34) & "c))" & Chr(13) & declarations
+        declarations = "cells.Define(" & ControlChars.Quote & Join(nodelist, ",") & ControlChars.Quote & ".Split(" & ControlChars.Quote & "," & ControlChars.Quote & "c))" & ControlChars.Cr & declarations
 
         body = ""
 
@@ -179,8 +179,8 @@ Public Class MC
                 parts = PrivateUtilities.FullSplit(pat, formula)
 
                 For j As Integer = 1 To UBound(parts) Step 2
-                    If (CStr(parts(j)) Like "R*C*:R*C*") Then
-                        parts(j) = "cells.range(" & Chr(34) & parts(j) & Chr(34) & ")"
+                    If (parts(j) Like "R*C*:R*C*") Then
+                        parts(j) = "cells.range(" & ControlChars.Quote & parts(j) & ControlChars.Quote & ")"
                     Else
                         parts(j) = "cells.cells(" & Array.IndexOf(nodelist, parts(j)) & ")"
                     End If
@@ -191,7 +191,7 @@ Public Class MC
                 formula = " = " & formula
             End If
 
-            body &= "cells.cells(" & i & ") " & formula & Chr(13)
+            body &= "cells.cells(" & i & ") " & formula & ControlChars.Cr
         Next
 
         'Translate some formulas (functions) Excel to VBA, translations are in a comma-delimited text resource
@@ -242,7 +242,7 @@ Public Class MC
         End If
 
         evaluatorClass = results.CompiledAssembly.GetType("FastMCEvaluator.Evaluator")
-        Dim mcMethod As System.Reflection.MethodInfo = CType(evaluatorClass.GetMethod("MonteCarlo"), System.Reflection.MethodInfo)
+        Dim mcMethod As System.Reflection.MethodInfo = evaluatorClass.GetMethod("MonteCarlo")
 
         Dim result As Object = 0.0
         Dim iterationsDone = 0

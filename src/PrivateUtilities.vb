@@ -42,7 +42,7 @@ Module PrivateUtilities
 					convertedRange = rg.application.convertformula( _
 							"R" & (area.row + row).ToString & _
 							"C" & (area.column + column).ToString, _
-							-4150, 1)
+							XlReferenceStyle.xlR1C1, XlReferenceStyle.xlA1)
 					If Not convertedAddresses.Contains(convertedRange) Then
 						convertedAddresses.Add(convertedRange)
 					End If

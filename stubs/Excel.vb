@@ -8,6 +8,10 @@ Namespace Microsoft.Office.Interop.Excel
         xlR1C1 = -4150
     End Enum
 
+    Public Enum XlReferenceType
+        xlAbsolute = 1
+    End Enum
+
     Public Class Application
         Private _screenUpdating As Boolean = True
 
