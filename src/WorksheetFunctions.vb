@@ -16,20 +16,19 @@ Public Class WorksheetFunctions
 
             Return out
         ElseIf arrayIn.Rank = 2 Then
-            Dim numRows As Integer = UBound(arrayIn, 2) + 1
-            Dim out2() As Double
-            ReDim out2(((UBound(arrayIn, 1) + 1) * (numRows)) - 1)
+            Dim numColumns As Integer = UBound(arrayIn, 2) + 1
+            ReDim out(((UBound(arrayIn, 1) + 1) * (numColumns)) - 1)
 
             For i = 0 To UBound(arrayIn, 1)
-                For j = 0 To numRows - 1
+                For j = 0 To numColumns - 1
                     If Not IsNumeric(arrayIn(i, j)) Then Throw New ArgumentException("Found non-numeric value: " & arrayIn(i, j).ToString)
                     ' The flattening is row-major, so the second dimension varies fastest. In a
                     ' 2-by-3 array, element (1, 2) lands at 1 * 3 + 2 = 5.
-                    out2((i * numRows) + j) = arrayIn(i, j)
+                    out((i * numColumns) + j) = arrayIn(i, j)
                 Next
             Next
 
-            Return out2
+            Return out
         Else
             Throw New ArgumentException("Too many dimensions")
         End If
@@ -205,12 +204,12 @@ Public Class WorksheetFunctions
     End Function
 
     Public Shared Function _Or(ByVal ParamArray values() As Object) As Boolean
-        Dim AllTrue = False
+        Dim AnyTrue = False
         For i = 0 To UBound(values)
-            AllTrue = AllTrue Or CBool(values(i))
+            AnyTrue = AnyTrue Or CBool(values(i))
         Next
 
-        Return AllTrue
+        Return AnyTrue
     End Function
     Public Shared Function _Or(ByVal values As Array) As Boolean
         For Each Value In ToDoubleArray1D(values)
