@@ -1,6 +1,6 @@
 Public NotInheritable Class AboutBox
 
-    Private Sub AboutBox1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub AboutBox_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Set the title of the form.
         Dim applicationTitle As String
         ' Falls back to the assembly name without extension when no Title attribute is set, so the

@@ -30,12 +30,12 @@ Public Class MCresult
         g = Nothing
 
         With Globals.ThisAddIn.Application
-            Dim xtop As Integer = .Top * ymag + .CommandBars("Ribbon").Height
-            Dim xbot As Integer = (.Top + .Height) * ymag
-            Dim xlef As Integer = .Left * xmag
-            Dim xrig As Integer = (.Left + .Width) * xmag
-            Me.Left = xlef + (xrig - xlef - Me.Width) \ 2
-            Me.Top = xtop + (xbot - xtop - Me.Height) \ 2
+            Dim top As Integer = .Top * ymag + .CommandBars("Ribbon").Height
+            Dim bottom As Integer = (.Top + .Height) * ymag
+            Dim left As Integer = .Left * xmag
+            Dim right As Integer = (.Left + .Width) * xmag
+            Me.Left = left + (right - left - Me.Width) \ 2
+            Me.Top = top + (bottom - top - Me.Height) \ 2
         End With
     End Sub
 End Class

@@ -52,7 +52,7 @@ Public Class RunMC
         'Initial form positioning and setup
 
         Dim xfac, yfac As Double
-        Dim top, height, width, left As Integer
+        Dim top, bottom, right, left As Integer
         Dim gr As Graphics = Me.CreateGraphics
         ' Excel gives window position in points (1/72 inch), so scale by DPI/72 to get pixels. At
         ' 96 DPI, 300 points become 400 pixels.
@@ -62,14 +62,14 @@ Public Class RunMC
         gr = Nothing
         With Globals.ThisAddIn.Application
             top = CInt(.Top * yfac + .CommandBars("Ribbon").Height)
-            height = CInt((.Top + .Height) * yfac)
+            bottom = CInt((.Top + .Height) * yfac)
             left = CInt(.Left * xfac)
-            width = CInt((.Left + .Width) * xfac)
+            right = CInt((.Left + .Width) * xfac)
         End With
         ' Centre the form within Excel's window. For example, left 0, right 1200 and form width
         ' 463 give a left edge of 368.
-        Me.Left = left + (width - left - Me.Width) \ 2
-        Me.Top = top + (height - top - Me.Height) \ 2
+        Me.Left = left + (right - left - Me.Width) \ 2
+        Me.Top = top + (bottom - top - Me.Height) \ 2
 
         'Read current values, if any
         Dim custprops As Excel.CustomProperties = Globals.ThisAddIn.Application.ActiveSheet.CustomProperties
