@@ -29,7 +29,7 @@ Module PrivateUtilities
 			ByVal rg As Object) As Object
 
 		Dim convertedAddresses As New List(Of String)
-		Dim convertedRange As String
+		Dim convertedAddress As String
 
 		' Areas of a multi-area selection may overlap. Each cell is kept once, in the order it
 		' first appears. Contains is a linear search, so the time grows with the square of the
@@ -39,12 +39,12 @@ Module PrivateUtilities
 				For column As Integer = 0 To area.columns.count - 1
 					' Turns the R1C1 text built here into the address form used both for the
 					' duplicate check and for the later Range lookup.
-					convertedRange = rg.application.convertformula( _
+					convertedAddress = rg.application.convertformula( _
 							"R" & (area.row + row).ToString & _
 							"C" & (area.column + column).ToString, _
 							XlReferenceStyle.xlR1C1, XlReferenceStyle.xlA1)
-					If Not convertedAddresses.Contains(convertedRange) Then
-						convertedAddresses.Add(convertedRange)
+					If Not convertedAddresses.Contains(convertedAddress) Then
+						convertedAddresses.Add(convertedAddress)
 					End If
 				Next
 			Next
@@ -62,17 +62,17 @@ Module PrivateUtilities
 
 	Friend Function UniqueCellAddresses(ByVal rg As Object) As IEnumerable(Of String)
 		Dim addresses As New List(Of String)
-		Dim convertedRange As String
+		Dim address As String
 
 		For Each area As Object In rg.areas
 			For row As Integer = 0 To area.rows.count - 1
 				For column As Integer = 0 To area.columns.count - 1
 					' The row and column are absolute worksheet positions. For example, an area
 					' B3:C3 yields "R3C2" and "R3C3", with no sheet name.
-					convertedRange = "R" & (area.row + row).ToString & _
+					address = "R" & (area.row + row).ToString & _
 							"C" & (area.column + column).ToString
-					If Not addresses.Contains(convertedRange) Then
-						addresses.Add(convertedRange)
+					If Not addresses.Contains(address) Then
+						addresses.Add(address)
 					End If
 				Next
 			Next
